@@ -151,17 +151,17 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
 
     Private Sub Pass_Mgr_OnError(ByVal Error_Code As Password_Manager.ErrorCode, ByVal Error_Data As ErrorData) Handles Pass_Mgr.OnError
         Select Case Error_Code
-            Case Password_Manager.ErrorCode.PasswordManagerError
+            Case Password_Manager.ErrorCode.SeeException
                 Error_Mgr.ErrorLog(Error_Data)
                 Error_Mgr.ErrorMsg(Error_Data.Exception.Message, True)
-            Case Password_Manager.ErrorCode.CryptoError
+            Case Password_Manager.ErrorCode.CorruptData
                 Error_Mgr.ErrorLog(Error_Data)
                 MsgBox("THIS MESSAGE SHOULDN'T BE HERE", MsgBoxStyle.Critical)
-            Case Password_Manager.ErrorCode.IncorrectPassword
+            Case Password_Manager.ErrorCode.IncorrectKey
                 MsgBox("Incorrect Password!", MsgBoxStyle.Exclamation)
             Case Password_Manager.ErrorCode.IncorrectKeyFile
                 MsgBox("Incorrect Key File!", MsgBoxStyle.Exclamation)
-            Case Password_Manager.ErrorCode.CantReadKeyFile
+            Case Password_Manager.ErrorCode.NoAccessKeyFile
                 MsgBox("Can't access the Key File!", MsgBoxStyle.Exclamation)
             Case Password_Manager.ErrorCode.InvalidKeyFile
                 MsgBox("Invalid Key File!", MsgBoxStyle.Exclamation)

@@ -2,7 +2,7 @@ Imports System.IO
 
 Public Class Settings_Win
     Private Sub Settings_Win_Load(sender As Object, e As EventArgs) Handles Me.Load
-        Me.Icon = PP_Win.Icon
+        Me.Icon = System.Drawing.Icon.ExtractAssociatedIcon(System.Windows.Forms.Application.ExecutablePath)
         If My.Settings.StartAtStartup Then
             StartAtStartup_CB.Checked = True
         Else
@@ -19,7 +19,7 @@ Public Class Settings_Win
             If Not File.Exists(StartupPath & "Password Protector.lnk") Then
                 ' The name "Password Protector" must match the .lnk name checked and deleted here,
                 ' or the shortcut can never be removed.
-                Create_ShortCut(Application.ExecutablePath, StartupPath, "Password Protector", My.Computer.FileSystem.GetParentPath(Application.ExecutablePath), 1, 0)
+                Create_ShortCut(System.Windows.Forms.Application.ExecutablePath, StartupPath, "Password Protector", My.Computer.FileSystem.GetParentPath(System.Windows.Forms.Application.ExecutablePath), 1, 0)
             End If
         Else
             If File.Exists(StartupPath & "Password Protector.lnk") Then

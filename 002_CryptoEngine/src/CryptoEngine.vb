@@ -274,7 +274,7 @@ Public Class Crypto_Engine
 #Region "Generate Key & KeyFile"
 	Private Function GenerateKey(Parameters As CryptoParams, ByVal PassSalt() As Byte) As KeyPair
 
-		If Parameters.UseKey = True Then Return Parameters.Key
+		If Parameters.UseKey = True Then Return Parameters.Key.Clone()
 
 		Dim PasswordKey As New KeyPair
 		Crypto_Utils.MakeKeyAndIV(Parameters.Password, PassSalt, KeySize, BLockSize, PasswordKey.Key, PasswordKey.IV, 1000)
@@ -303,7 +303,6 @@ Public Class Crypto_Engine
 		Dim Result() As Byte = Byte_Compiler.ByteCompilerEngine.CompileData(ToCompile.ToArray())
 		My.Computer.FileSystem.WriteAllBytes(KeyFileLoc, Result, False)
 
-		Key.Dispose()
 		KeyFileEncrypted.Dispose()
 
 		Return KeyFile

@@ -55,22 +55,22 @@ Public Class CryptoEngine_Manager
 
     ''' <summary>
     ''' Every engine error sets Aborted, so completion raises OperationAborted. Only
-    ''' General_Failure passes on the exception, and the other codes show a message box.
+    ''' SeeException passes on the exception, and the other codes show a message box.
     ''' </summary>
     Private Sub CryptoEngine_OnError(ByVal Error_Code As Crypto_Engine.ErrorCode, ByVal Ex As Exception) Handles CryptoEngine.OnError
         Aborted = True
         Select Case Error_Code
-            Case Crypto_Engine.ErrorCode.General_Failure
+            Case Crypto_Engine.ErrorCode.SeeException
                 RaiseEvent OnError(Ex)
-            Case Crypto_Engine.ErrorCode.Invalid_Data
+            Case Crypto_Engine.ErrorCode.CorruptData
                 MsgBox("The data provided is Corrupt!", MsgBoxStyle.Exclamation)
-            Case Crypto_Engine.ErrorCode.Invalid_Password
+            Case Crypto_Engine.ErrorCode.IncorrectKey
                 MsgBox("Incorrect Password!", MsgBoxStyle.Exclamation)
-            Case Crypto_Engine.ErrorCode.Invalid_KeyFile
+            Case Crypto_Engine.ErrorCode.IncorrectKeyFile
                 MsgBox("Incorrect Key File!", MsgBoxStyle.Exclamation)
-            Case Crypto_Engine.ErrorCode.KeyFile_FileAccessFailure
+            Case Crypto_Engine.ErrorCode.NoAccessKeyFile
                 MsgBox("Can't access the key file!", MsgBoxStyle.Exclamation)
-            Case Crypto_Engine.ErrorCode.KeyFile_NoAuthFormat
+            Case Crypto_Engine.ErrorCode.InvalidKeyFile
                 MsgBox("Not a valid key file!", MsgBoxStyle.Exclamation)
         End Select
     End Sub
