@@ -999,7 +999,7 @@ Public Class Password_Manager
                     End If
                 End If
                 LoadDB()
-                If Meta_Table.Rows.Count = 0 Then
+                If Meta_Table.Rows.Count = 0 OrElse Meta_Table.Rows(0).IsNull(KeyHash_ColStr) Then
                     RaiseEvent NewDatabase()
                 End If
             Else
