@@ -61,6 +61,8 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
     End Function
 
     Private Sub MainWindow_KeyDown(sender As Object, e As KeyEventArgs) Handles MyBase.KeyDown
+        If e.Key = Key.F2 Then SendFeedback_MI_Click(Nothing, Nothing)
+        If e.Key = Key.H And (Keyboard.Modifiers And ModifierKeys.Control) = ModifierKeys.Control Then HideShow()
     End Sub
 
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
@@ -593,6 +595,14 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
         NewWin.ShowDialog()
     End Sub
 
+    Private Sub SendErrLog_MI_Click(sender As Object, e As EventArgs) Handles SendErrLog_MI.Click
+        Dim NewWin As New Error_Win
+        NewWin.SetText(Ver, Error_Mgr.GetErrLog())
+        AddHandler NewWin.LaunchURL, AddressOf Pass_Mgr.LaunchURL
+        NewWin.Owner = Me
+        NewWin.ShowDialog()
+    End Sub
+
     Private Sub ClearErrLog_MI_Click(sender As Object, e As EventArgs) Handles ClearErrLog_MI.Click
         Error_Mgr.DelErrLog()
     End Sub
@@ -602,6 +612,8 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
     End Sub
 
     Private Sub Settings_MI_Click(sender As Object, e As EventArgs) Handles Settings_MI.Click
+        Dim NewWin As New Settings_Win
+        NewWin.ShowDialog()
     End Sub
 
     Private Sub ShowHide_MI_Click(sender As Object, e As EventArgs) Handles ShowHide_MI.Click
