@@ -22,7 +22,7 @@ Module Program
         Dim Params = Function(Data As Byte()) New CryptoParams With {.Password = Password, .Data = Data,
                                                                      .UseKeyFile = KeyFile <> "", .KeyFileLoc = KeyFile}
         Dim Input = File.ReadAllBytes(FileName)
-        File.WriteAllBytes(FileName & ".enc", Engine.Encrypt(Params(File.ReadAllBytes(FileName))))
+        File.WriteAllBytes(FileName & ".enc", Engine.Encrypt(Params(Input)))
         File.WriteAllBytes(FileName & ".dec", Engine.Decrypt(Params(File.ReadAllBytes(FileName & ".enc"))))
         Dim Match = Input.SequenceEqual(File.ReadAllBytes(FileName & ".dec"))
         Console.WriteLine(If(KeyFile = "", "Password", "Password and key file " & KeyFile) & ": " &

@@ -12,7 +12,7 @@ Namespace Controls
     End Class
 
     ''' <summary>
-    ''' Shows a spinning ring while IsActive is True, and nothing otherwise.
+    ''' Shows an indeterminate progress bar while IsActive is True, and nothing otherwise.
     ''' </summary>
     Public Class ProgressRing
         Inherits System.Windows.Controls.ProgressBar
