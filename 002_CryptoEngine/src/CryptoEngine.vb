@@ -53,6 +53,7 @@ Public Class Crypto_Engine
 		PassHash = 3
 		PassSalt = 4
 		EncryptedData = 5
+		IV = 6
 	End Enum
 
 	Private Const KeySize As Integer = 256
@@ -81,6 +82,11 @@ Public Class Crypto_Engine
 			KeyFile.Dispose()
 		Else
 			PassHash = Crypto_Utils.ComputeHash(ConcateBytes(Key.Key, Key.IV, PassSalt))
+			'a raw key serves many messages, so each one gets its own random IV, stored with it
+			If Parameters.UseKey = True Then
+				Key.IV = Crypto_Utils.GenerateRandBytes(BLockSize / 8)
+				DataToCompile.Add(New Byte_Compiler.DataValue(DataTypes.IV, Key.IV))
+			End If
 		End If
 
 		EncryptedData = Crypto_Utils.CryptAES(Key, Parameters.Data, True)
@@ -116,6 +122,7 @@ Public Class Crypto_Engine
 		Dim PassSalt() As Byte = NullByteArray 'the salt generated from when the encryption was made
 		Dim DataHash() As Byte = NullByteArray 'the hash of the encrypted data
 		Dim PassHash() As Byte = NullByteArray 'the hash of the key and the salt
+		Dim MessageIV() As Byte = Nothing 'the IV of a message under a raw key; older messages have none
 
 		For Each DataValue In Byte_Compiler.ByteCompilerEngine.DecompileData(Parameters.Data)
 			Select Case DataValue.DataType
@@ -127,6 +134,8 @@ Public Class Crypto_Engine
 					PassSalt = DataValue.Data
 				Case DataTypes.EncryptedData
 					EncryptedData = DataValue.Data
+				Case DataTypes.IV
+					MessageIV = DataValue.Data
 			End Select
 		Next
 		Parameters.Data = Nothing
@@ -138,6 +147,7 @@ Public Class Crypto_Engine
 
 			Try
 				Key = GetKey(Parameters, PassSalt, PassHash)
+				If MessageIV IsNot Nothing Then Key = New KeyPair With {.Key = Key.Key, .IV = MessageIV}
 			Catch
 
 				DecryptedData = NullByteArray

@@ -88,8 +88,8 @@ Public Class CryptoEngine_Manager
             Dim output() As Byte
             If Operation = AsyncOperation.Encrypt Then output = CryptoEngine.Encrypt(Params.CryptoParameters) Else output = CryptoEngine.Decrypt(Params.CryptoParameters)
             If Params.FileOutput Then
-                ' False overwrites an existing output file.
-                My.Computer.FileSystem.WriteAllBytes(Params.OutputFileLoc, output, False)
+                ' False overwrites an existing output file; a failed run leaves it as it was.
+                If Not Aborted Then My.Computer.FileSystem.WriteAllBytes(Params.OutputFileLoc, output, False)
             Else
                 e.Result = output
             End If

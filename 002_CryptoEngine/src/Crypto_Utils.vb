@@ -18,10 +18,13 @@ Public Class Crypto_Utils
 
         If Encrypt = True Then csEncrypt = myRM.CreateEncryptor(Key.Key, Key.IV) Else csEncrypt = myRM.CreateDecryptor(Key.Key, Key.IV)
 
-        Dim outbytes() As Byte = csEncrypt.TransformFinalBlock(InBytes, 0, InBytes.Length)
-
-        csEncrypt.Dispose()
-        myRM.Dispose()
+        Dim outbytes() As Byte
+        Try
+            outbytes = csEncrypt.TransformFinalBlock(InBytes, 0, InBytes.Length)
+        Finally
+            csEncrypt.Dispose()
+            myRM.Dispose()
+        End Try
         InBytes = Nothing
         Return outbytes
     End Function

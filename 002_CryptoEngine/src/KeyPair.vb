@@ -65,7 +65,8 @@ Public Class Diffie_Hellman_Manager
     ''' <summary>
     ''' Both parties get the same IV without sending it, because it is the first IV_Size_Bytes
     ''' of the SHA-256 of the derived key. For example, 16 takes hash bytes 0 to 15, and a value
-    ''' above 32 runs past the hash and throws.
+    ''' above 32 runs past the hash and throws. Crypto_Engine.Encrypt still gives each message
+    ''' under the returned key a random IV of its own; this IV goes into the key check.
     ''' </summary>
     Public Function DeriveKey(ByVal OtherParty_PublicKey() As Byte, ByVal IV_Size_Bytes As Integer) As KeyPair
         Dim KP As New KeyPair

@@ -51,10 +51,14 @@ Public Class CryptoEngineTests
     End Sub
 
     <Fact>
-    Public Sub RawKey_RoundTrip_WithTheSameKeyPair()
+    Public Sub RawKey_RoundTrip_WithTheSameKeyPair_AndANewIVEachMessage()
         Dim Key As New KeyPair With {.Key = Crypto_Utils.GenerateRandBytes(32), .IV = Crypto_Utils.GenerateRandBytes(16)}
         Dim Encrypted = Engine.Encrypt(KeyParams(Key, Plain))
+        Dim Again = Engine.Encrypt(KeyParams(Key, Plain))
         Assert.Equal(Plain, Engine.Decrypt(KeyParams(Key, Encrypted)))
+        Assert.Equal(Plain, Engine.Decrypt(KeyParams(Key, Again)))
+        Dim Cipher = Function(Data As Byte()) ByteCompilerEngine.DecompileData(Data).Single(Function(V) V.DataType = Crypto_Engine.DataTypes.EncryptedData).Data
+        Assert.NotEqual(Cipher(Encrypted), Cipher(Again))
         Assert.Empty(Errors)
     End Sub
 
@@ -109,9 +113,10 @@ Public Class CryptoEngineTests
         Assert.Equal(Plain, File.ReadAllBytes(OutFile))
 
         Manager.DecryptAsync(New CryptoEngine_Manager.Parameters With {.FileInput = True, .InputFileLoc = InFile,
-            .CryptoParameters = Params("wrong", {})})
+            .FileOutput = True, .OutputFileLoc = OutFile, .CryptoParameters = Params("wrong", {})})
         Assert.True(Done.WaitOne(30000))
         Assert.True(Aborted)
+        Assert.Equal(Plain, File.ReadAllBytes(OutFile))
     End Sub
 
     <Fact>
