@@ -339,11 +339,12 @@ Public Class Password_Manager
             ' This must be taken before SetNewPass replaces MasterKey. It is the only remaining
             ' copy of the key the items are still encrypted under, and it is handed to the worker.
             Dim OldKey As KeyPair = MasterKey.DeriveKeyPair
+            Dim OldMetadata As Database_Manager.Metadata_Item = DB_Mgr.GetMetadata
             If SetNewPass(NewPassword) = True Then
                 ' By now SetNewPass has saved the new salts and hash, but stored items stay under
-                ' OldKey until ChangePass_BW_DoWork finishes and saves. Recovery files made
-                ' earlier hold the previous master key.
-                ChangePass_BW.RunWorkerAsync(OldKey)
+                ' OldKey until ChangePass_BW_DoWork finishes and saves; if it fails, it puts the
+                ' old metadata back. Recovery files made earlier hold the previous master key.
+                ChangePass_BW.RunWorkerAsync({OldKey, OldMetadata})
                 Return True
             Else
                 Return False    '<- Failed, Don't Do Asychronous Operation
@@ -368,8 +369,9 @@ Public Class Password_Manager
             ' As in the password-only overload, this is the old master key. SetNewPass then writes
             ' a new key file with a new random vault key.
             Dim StoredKey As KeyPair = MasterKey.DeriveKeyPair
+            Dim OldMetadata As Database_Manager.Metadata_Item = DB_Mgr.GetMetadata
             If SetNewPass(NewPassword, KeyFileLoc) = True Then
-                ChangePass_BW.RunWorkerAsync(StoredKey)
+                ChangePass_BW.RunWorkerAsync({StoredKey, OldMetadata})
                 Return True
             Else
                 Return False
@@ -383,14 +385,16 @@ Public Class Password_Manager
     ''' Asynchonously called to encrypt all of the Database with the new MasterKey/Derived Key
     ''' </summary>
     ''' <param name="sender">BackgroundWorker calling function</param>
-    ''' <param name="e">The args parsed (should contain the old Master Key)</param>
+    ''' <param name="e">The args parsed (should contain the old Master Key and the old metadata)</param>
     ''' <remarks></remarks>
     Private Sub ChangePass_BW_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles ChangePass_BW.DoWork
         '################# VERIFIED SECURE ###################
         e.Result = True
+        ' This is the old master key from ChangePass. MasterKey already holds the new one.
+        Dim StoredPassKey As KeyPair = CType(e.Argument(0), KeyPair)
+        Dim OldItems As EncryptedPassItem() = {}
         Try
-            ' This is the old master key from ChangePass. MasterKey already holds the new one.
-            Dim StoredPassKey As KeyPair = CType(e.Argument, KeyPair)
+            OldItems = DB_Mgr.GetAllItems
             Dim PlainKey As KeyPair = MasterKey.DeriveKeyPair
             For Each Item As EncryptedPassItem In DB_Mgr.GetAllItems
                 Item.Name = Crypto_Utils.CryptAES(StoredPassKey, Item.Name, False)
@@ -427,11 +431,22 @@ Public Class Password_Manager
                 DB_Mgr.Edit(Item, False)
             Next
             PlainKey.Dispose()
-            ' If any item throws, this save is skipped and rows edited so far exist only in
-            ' memory.
             DB_Mgr.SaveDB()
         Catch ex As Exception
             e.Result = False
+            ' If any item throws, the items, the metadata and the master key go back to what they
+            ' were, so the vault still opens as before the change.
+            Try
+                For Each Item As EncryptedPassItem In OldItems
+                    DB_Mgr.Edit(Item, False)
+                Next
+                Dim OldMetadata As Database_Manager.Metadata_Item = e.Argument(1)
+                DB_Mgr.SetMetadata(OldMetadata.KeyHash, OldMetadata.KeySalt, OldMetadata.PassSalt)
+                MasterKey = New Secure_KeyPair
+                MasterKey.SetKey(StoredPassKey)
+            Catch RestoreEx As Exception
+                ReportError(ErrorCode.SeeException, RestoreEx)
+            End Try
             ReportError(ErrorCode.SeeException, ex)
         End Try
     End Sub

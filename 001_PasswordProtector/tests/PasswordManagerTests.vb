@@ -181,6 +181,21 @@ Public Class PasswordManagerTests
         Assert.True(WithFile.SetUpKey("newer", KeyFile("change")))
         Assert.Equal("notes of bank", WithFile.GetPassword(1).Notes)
         Assert.Equal("pw2", WithFile.GetPassword(1).Password.ToString)
+
+        ' A recovery file made before a change holds the earlier key: a change after recovering
+        ' with it fails on the entries, and the vault still opens as it did.
+        Dim RecoverFile = Path.Combine(Dir, "recover.keyfile"), Code = WithFile.SetRecoverPass(RecoverFile)
+        ChangeResult = Nothing
+        Assert.True(WithFile.ChangePass("newest"))
+        WaitForChange()
+        WithFile.DisposeKey()
+        Assert.True(WithFile.RecoverPass(CUInt(Code), RecoverFile))
+        Assert.True(WithFile.ChangePass("lost"))
+        Assert.True(Finished.WaitOne(60000))
+        Assert.False(ChangeResult)
+        Dim Restored = Open()
+        Assert.True(Restored.SetUpKey("newest"))
+        Assert.Equal("pw2", Restored.GetPassword(1).Password.ToString)
     End Sub
 
     <Fact>
