@@ -32,8 +32,9 @@ Public Class Error_Win
     End Sub
 
     Private Sub Launch_Btn_Click(sender As Object, e As RoutedEventArgs) Handles Launch_Btn.Click
-        ' Escapes "+" so mail clients do not read it as a space.
-        Dim FormatedLog As String = ErrLog.Replace("+", "%2B")
+        ' Percent-encodes the log (a space as %20), so "&", "%", "#", "+" and line breaks reach the
+        ' mail body as they are.
+        Dim FormatedLog As String = Net.WebUtility.UrlEncode(ErrLog).Replace("+", "%20")
         ' Repeats the note from SetText with %0A line breaks; text typed into Body_RTB is not
         ' sent.
         FormatedLog &= "%0A%0A(PLEASE DO NOT TOUCH THE ABOVE CODE!)%0A%0APlease Describe what happened when the error occurred:%0A%0A"

@@ -121,6 +121,11 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
         Application.Current.Shutdown()
     End Sub
 
+    Private Sub MainWindow_Closed(sender As Object, e As EventArgs) Handles MyBase.Closed
+        ' Every way out closes this window, so the tray icon goes with it.
+        Main_NI.Dispose()
+    End Sub
+
     Private Sub Pass_Mgr_NewDatabase() Handles Pass_Mgr.New_Database
         SetState(LockState.SetNewPass)
     End Sub
@@ -493,8 +498,11 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
                     Pass_Mgr.LaunchURL(ReturnedItem.URL)
                 End If
             End If
-            My.Computer.Clipboard.SetText(ReturnedItem.Password.ToString)
-            NotifyMsg("Password copied to clipboard!")
+            ' SetText throws on an empty string, so an empty password is not copied.
+            If ReturnedItem.Password.Length <> 0 Then
+                My.Computer.Clipboard.SetText(ReturnedItem.Password.ToString)
+                NotifyMsg("Password copied to clipboard!")
+            End If
         Else
             Edit_Btn.IsEnabled = False
             Del_Btn.IsEnabled = False

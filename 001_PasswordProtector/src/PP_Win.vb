@@ -618,8 +618,12 @@ Partial Public Class PP_Win
 
             ' Only the first selected row is copied, even when several are selected.
             Dim Item As PasswordItem = Passwords_LV.SelectedItems(0).Tag
-            My.Computer.Clipboard.SetText(Pass_Mgr.GetPassword(Item.ID).Password)
-            MsgBox("Password copied to clipboard!", MsgBoxStyle.Information)
+            Dim Password As String = Pass_Mgr.GetPassword(Item.ID).Password.ToString
+            ' SetText throws on an empty string, so an empty password is not copied.
+            If Password <> "" Then
+                My.Computer.Clipboard.SetText(Password)
+                MsgBox("Password copied to clipboard!", MsgBoxStyle.Information)
+            End If
 
         Else
 
@@ -647,8 +651,8 @@ Partial Public Class PP_Win
 
     Private Sub KeyFileLoc_TB_DragEnter(sender As Object, e As DragEventArgs) Handles KeyFileLoc_TB.DragEnter
 
-        ' Any dragged data is accepted here, and the file check happens on drop.
-        e.Effect = DragDropEffects.Link
+        ' Only dragged files are accepted here, and the extension check happens on drop.
+        If e.Data.GetDataPresent(DataFormats.FileDrop) Then e.Effect = DragDropEffects.Link Else e.Effect = DragDropEffects.None
 
     End Sub
 

@@ -87,13 +87,16 @@ Public Class RecoverPass_Win
     End Sub
 
     Private Sub Unlock_BW_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles Unlock_BW.RunWorkerCompleted
-        ' This runs back on the UI thread, so controls can be touched here. UnlockResult holds the
-        ' last value that a handler reported.
+        ' This runs back on the UI thread, so controls can be touched here. A handler that threw
+        ' is shown as the failure; otherwise UnlockResult holds the last value that a handler
+        ' reported.
         ProgressRing.IsActive = False
         Unlock_Btn.IsEnabled = True
         KeyFileLoc_TB.IsEnabled = True
         ChooseKeyFile_Btn.IsEnabled = True
-        If UnlockResult Then
+        If e.Error IsNot Nothing Then
+            MsgBox("Recovery Unsuccessful." & vbNewLine & e.Error.Message, vbOKOnly + vbExclamation)
+        ElseIf UnlockResult Then
             MsgBox("Successfully Recovered!", MsgBoxStyle.Information)
             RaiseEvent SetState(MainWindow.LockState.ChangePass)
             Me.Close()
