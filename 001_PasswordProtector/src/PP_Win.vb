@@ -618,10 +618,10 @@ Partial Public Class PP_Win
 
             ' Only the first selected row is copied, even when several are selected.
             Dim Item As PasswordItem = Passwords_LV.SelectedItems(0).Tag
-            Dim Password As String = Pass_Mgr.GetPassword(Item.ID).Password.ToString
+            Dim ItemPassword As String = Pass_Mgr.GetPassword(Item.ID).Password.ToString
             ' SetText throws on an empty string, so an empty password is not copied.
-            If Password <> "" Then
-                My.Computer.Clipboard.SetText(Password)
+            If ItemPassword <> "" Then
+                My.Computer.Clipboard.SetText(ItemPassword)
                 MsgBox("Password copied to clipboard!", MsgBoxStyle.Information)
             End If
 
