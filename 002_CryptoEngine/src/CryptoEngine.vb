@@ -57,10 +57,10 @@ Public Class Crypto_Engine
 	End Enum
 
 	Private Const KeySize As Integer = 256
-	Private BLockSize As Integer
+	Private BlockSize As Integer
 	Sub New()
 		Dim AES As New AesCryptoServiceProvider
-		BLockSize = AES.BlockSize
+		BlockSize = AES.BlockSize
 		AES.Dispose()
 	End Sub
 
@@ -84,7 +84,7 @@ Public Class Crypto_Engine
 			PassHash = Crypto_Utils.ComputeHash(ConcateBytes(Key.Key, Key.IV, PassSalt))
 			'a raw key serves many messages, so each one gets its own random IV, stored with it
 			If Parameters.UseKey = True Then
-				Key.IV = Crypto_Utils.GenerateRandBytes(BLockSize / 8)
+				Key.IV = Crypto_Utils.GenerateRandBytes(BlockSize / 8)
 				DataToCompile.Add(New Byte_Compiler.DataValue(DataTypes.IV, Key.IV))
 			End If
 		End If
@@ -185,14 +185,14 @@ Public Class Crypto_Engine
 		If Parameters.UseKey = True Then
 			PasswordKey = Parameters.Key
 		Else
-			Crypto_Utils.MakeKeyAndIV(Parameters.Password, PassSalt, KeySize, BLockSize, PasswordKey.Key, PasswordKey.IV, 1000)
+			Crypto_Utils.MakeKeyAndIV(Parameters.Password, PassSalt, KeySize, BlockSize, PasswordKey.Key, PasswordKey.IV, 1000)
 		End If
 
 		If Parameters.UseKeyFile = True Then
 
 			If File.Exists(Parameters.KeyFileLoc) = True Then
 
-				Dim File As New KeyPair
+				Dim KeyFile As New KeyPair
 				Dim KeyFileData() As Byte
 
 				Try
@@ -213,9 +213,9 @@ Public Class Crypto_Engine
 							Case KeyFileTypes.PassHash
 								KeyFileHash = DataValue.Data
 							Case KeyFileTypes.Key
-								File.Key = DataValue.Data
+								KeyFile.Key = DataValue.Data
 							Case KeyFileTypes.IV
-								File.IV = DataValue.Data
+								KeyFile.IV = DataValue.Data
 						End Select
 					Next
 				Catch ex As Exception
@@ -225,16 +225,16 @@ Public Class Crypto_Engine
 				'The Key File Data is Okay, Now lets check if it's verified
 				If Crypto_Utils.CompareHash(ConcateBytes(PasswordKey.Key, PasswordKey.IV, KeyFileSalt), KeyFileHash) = True Then
 					Try
-						File.Key = Crypto_Utils.CryptAES(PasswordKey, File.Key, False)
-						File.IV = Crypto_Utils.CryptAES(PasswordKey, File.IV, False)
+						KeyFile.Key = Crypto_Utils.CryptAES(PasswordKey, KeyFile.Key, False)
+						KeyFile.IV = Crypto_Utils.CryptAES(PasswordKey, KeyFile.IV, False)
 					Catch ex As Exception
 						On_Error(ErrorCode.SeeException, ex, True)
 						Return New KeyPair
 					End Try
 					'This file may be verified
-					If Crypto_Utils.CompareHash(ConcateBytes(ConcateBytes(PasswordKey.Key, PasswordKey.IV), ConcateBytes(File.Key, File.IV), PassSalt), PassHash) Then
+					If Crypto_Utils.CompareHash(ConcateBytes(ConcateBytes(PasswordKey.Key, PasswordKey.IV), ConcateBytes(KeyFile.Key, KeyFile.IV), PassSalt), PassHash) Then
 						'This key file is Correct!
-						Return File
+						Return KeyFile
 					Else
 						On_Error(ErrorCode.IncorrectKeyFile, New ApplicationException("Incorrect Key File!"), True)
 					End If
@@ -287,14 +287,14 @@ Public Class Crypto_Engine
 		If Parameters.UseKey = True Then Return Parameters.Key.Clone()
 
 		Dim PasswordKey As New KeyPair
-		Crypto_Utils.MakeKeyAndIV(Parameters.Password, PassSalt, KeySize, BLockSize, PasswordKey.Key, PasswordKey.IV, 1000)
+		Crypto_Utils.MakeKeyAndIV(Parameters.Password, PassSalt, KeySize, BlockSize, PasswordKey.Key, PasswordKey.IV, 1000)
 		Return PasswordKey
 
 	End Function
 	Private Function GenerateKeyFile(ByVal KeyFileLoc As String, ByVal Key As KeyPair) As KeyPair
 		Dim KeyFile As New KeyPair
 		KeyFile.Key = Crypto_Utils.GenerateRandBytes(KeySize / 8)
-		KeyFile.IV = Crypto_Utils.GenerateRandBytes(BLockSize / 8)
+		KeyFile.IV = Crypto_Utils.GenerateRandBytes(BlockSize / 8)
 
 		Dim KeyFileEncrypted As New KeyPair
 
@@ -303,12 +303,12 @@ Public Class Crypto_Engine
 
 		Dim PassSalt() As Byte = Crypto_Utils.GenerateRandBytes(16)
 
-		Dim Data_Hash() As Byte = Crypto_Utils.ComputeHash(ConcateBytes(Key.Key, Key.IV, PassSalt))
+		Dim KeyFileHash() As Byte = Crypto_Utils.ComputeHash(ConcateBytes(Key.Key, Key.IV, PassSalt))
 		Dim ToCompile As New List(Of Byte_Compiler.DataValue)
 		ToCompile.Add(New Byte_Compiler.DataValue(KeyFileTypes.Key, KeyFileEncrypted.Key))
 		ToCompile.Add(New Byte_Compiler.DataValue(KeyFileTypes.IV, KeyFileEncrypted.IV))
 		ToCompile.Add(New Byte_Compiler.DataValue(KeyFileTypes.PassSalt, PassSalt))
-		ToCompile.Add(New Byte_Compiler.DataValue(KeyFileTypes.PassHash, Data_Hash))
+		ToCompile.Add(New Byte_Compiler.DataValue(KeyFileTypes.PassHash, KeyFileHash))
 
 		Dim Result() As Byte = Byte_Compiler.ByteCompilerEngine.CompileData(ToCompile.ToArray())
 		My.Computer.FileSystem.WriteAllBytes(KeyFileLoc, Result, False)

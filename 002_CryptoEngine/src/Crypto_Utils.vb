@@ -11,19 +11,18 @@ Public Class Crypto_Utils
     ''' wrong key normally fails the padding check with a CryptographicException.
     ''' </summary>
     Public Shared Function CryptAES(ByVal Key As KeyPair, ByVal InBytes() As Byte, ByVal Encrypt As Boolean) As Byte()
-        Dim msEncrypt() As Byte = {}
-        Dim csEncrypt As ICryptoTransform
-        Dim myRM As New AesCryptoServiceProvider()
-        myRM.Padding = PaddingMode.PKCS7
+        Dim Transform As ICryptoTransform
+        Dim AES As New AesCryptoServiceProvider()
+        AES.Padding = PaddingMode.PKCS7
 
-        If Encrypt = True Then csEncrypt = myRM.CreateEncryptor(Key.Key, Key.IV) Else csEncrypt = myRM.CreateDecryptor(Key.Key, Key.IV)
+        If Encrypt = True Then Transform = AES.CreateEncryptor(Key.Key, Key.IV) Else Transform = AES.CreateDecryptor(Key.Key, Key.IV)
 
         Dim outbytes() As Byte
         Try
-            outbytes = csEncrypt.TransformFinalBlock(InBytes, 0, InBytes.Length)
+            outbytes = Transform.TransformFinalBlock(InBytes, 0, InBytes.Length)
         Finally
-            csEncrypt.Dispose()
-            myRM.Dispose()
+            Transform.Dispose()
+            AES.Dispose()
         End Try
         InBytes = Nothing
         Return outbytes
