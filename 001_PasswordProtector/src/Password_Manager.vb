@@ -264,8 +264,8 @@ Public Class Password_Manager
             ' The raw count is 0 to 99999, taken from four random bytes. It is returned to the
             ' user and must be given back to RecoverPass, so only this raw value goes into the
             ' password text and salt below.
-            Dim Interations As UInteger = BitConverter.ToUInt32(Crypto_Utils.GenerateRandBytes(4), 0) Mod 100000
-            Dim ActualIterations As UInteger = Interations
+            Dim Iterations As UInteger = BitConverter.ToUInt32(Crypto_Utils.GenerateRandBytes(4), 0) Mod 100000
+            Dim ActualIterations As UInteger = Iterations
             ' Small counts are raised to at least 1000, so derivation uses 1000 to 99999 rounds.
             ' For example, raw 437 derives with 1437 rounds, but 437 is what gets returned.
             ' RecoverPass repeats this exact step, so the two must stay identical.
@@ -274,7 +274,7 @@ Public Class Password_Manager
             ' The password text is the Base64 salt followed by the raw count in decimal. The salt
             ' is the hash of the ASCII bytes of that same text. RecoverPass rebuilds both from
             ' GetRecoveryString and the number the user supplies.
-            Crypto_Utils.MakeKeyAndIV(SaltStr & Interations, Crypto_Utils.ComputeHash(System.Text.ASCIIEncoding.ASCII.GetBytes(SaltStr & Interations)), KeySize, BlockSize, RecoverKeys.Key, RecoverKeys.IV, ActualIterations)
+            Crypto_Utils.MakeKeyAndIV(SaltStr & Iterations, Crypto_Utils.ComputeHash(System.Text.ASCIIEncoding.ASCII.GetBytes(SaltStr & Iterations)), KeySize, BlockSize, RecoverKeys.Key, RecoverKeys.IV, ActualIterations)
             ' The recovery file holds the current master key, encrypted under RecoverKeys, in the
             ' same tagged layout as a key file. This lets GetKeyFromKeyFile read it back.
             SaveKeyFile(RecoverFile, RecoverKeys, MasterKey.DeriveKeyPair)
@@ -282,7 +282,7 @@ Public Class Password_Manager
             ' recovery files made before that can then no longer be opened.
             DB_Mgr.SetRecoveryString(SaltStr)
             ' The count is always below 100000, so it fits in an Integer. -1 is kept for failure.
-            Return Interations
+            Return Iterations
         Catch ex As Exception
             ReportError(ErrorCode.SeeException, ex)
         End Try
@@ -391,7 +391,7 @@ Public Class Password_Manager
         '################# VERIFIED SECURE ###################
         e.Result = True
         ' This is the old master key from ChangePass. MasterKey already holds the new one.
-        Dim StoredPassKey As KeyPair = CType(e.Argument(0), KeyPair)
+        Dim StoredPassKey As KeyPair = e.Argument(0)
         Dim OldItems As EncryptedPassItem() = {}
         Try
             OldItems = DB_Mgr.GetAllItems
@@ -407,8 +407,8 @@ Public Class Password_Manager
                 Dim ItemKey As New KeyPair
                 ' The per-item key is the master key bytes plus the item's own IV. The arrays are
                 ' cloned so ItemKey holds its own copies.
-                ItemKey.Key = CType(StoredPassKey.Key.Clone, Byte())
-                ItemKey.IV = CType(Item.IV.Clone, Byte())
+                ItemKey.Key = StoredPassKey.Key.Clone
+                ItemKey.IV = Item.IV.Clone
                 Item.Password = Crypto_Utils.CryptAES(ItemKey, Item.Password, False)
                 ItemKey.Dispose()
 
@@ -419,7 +419,7 @@ Public Class Password_Manager
                 Item.URL = Crypto_Utils.CryptAES(PlainKey, Item.URL, True)
                 Item.Notes = Crypto_Utils.CryptAES(PlainKey, Item.Notes, True)
                 ItemKey = New KeyPair
-                ItemKey.Key = CType(PlainKey.Key.Clone, Byte())
+                ItemKey.Key = PlainKey.Key.Clone
                 ' Each item gets a fresh random IV of BlockSize / 8 bytes, which is 128 / 8 = 16.
                 ItemKey.IV = Crypto_Utils.GenerateRandBytes(BlockSize / 8)
                 Item.Password = Crypto_Utils.CryptAES(ItemKey, Item.Password, True)
@@ -458,8 +458,7 @@ Public Class Password_Manager
     ''' <remarks></remarks>
     Private Sub ChangePass_BW_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles ChangePass_BW.RunWorkerCompleted
         ' DoWork catches every exception, so Result always holds a Boolean here.
-        Dim Sucess As Boolean = e.Result
-        RaiseEvent ChangePassComplete(Sucess)
+        RaiseEvent ChangePassComplete(e.Result)
     End Sub
 #End Region
 #Region "Master Key Functions"
