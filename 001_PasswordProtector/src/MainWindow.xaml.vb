@@ -7,12 +7,12 @@ Imports Microsoft.Win32
 Imports Error_Reporting
 Imports CryptoEngine
 
+''' <summary>
+''' The main window runs the lock state machine in CurState, the entry list, the add/edit
+''' panel and the tray icon.
+''' </summary>
 Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
 
-    ''' <summary>
-    ''' The main window runs the lock state machine in CurState, the entry list, the add/edit
-    ''' panel and the tray icon.
-    ''' </summary>
     Public Const Ver As String = "2.1.0.0"
     ''' <summary>
     ''' Field initializers run in declaration order, so this call sets DataDir before Error_Mgr
@@ -187,12 +187,12 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
         End If
     End Sub
 
-    Private Sub PP_win_MouseEnter(sender As Object, e As EventArgs) _
+    Private Sub MainWindow_MouseEnter(sender As Object, e As EventArgs) _
                                    Handles MyBase.MouseEnter
         LockTimer.Stop()
     End Sub
 
-    Private Sub PP_win_MouseLeave(sender As Object, e As EventArgs) _
+    Private Sub MainWindow_MouseLeave(sender As Object, e As EventArgs) _
                                    Handles MyBase.MouseLeave
         LockTimer.Start()
     End Sub
@@ -230,7 +230,7 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
         Pass_Mgr.GetNameListAsync()
     End Sub
 
-    Private Sub Password_TB_KeyDown1(sender As Object, e As KeyEventArgs) Handles Password_TB.KeyDown
+    Private Sub Password_TB_KeyDown(sender As Object, e As KeyEventArgs) Handles Password_TB.KeyDown
         If e.Key = Key.Enter Then
             UnlockClick()
         End If
@@ -434,9 +434,9 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
 
     Private Sub Del_Btn_Click(sender As Object, e As RoutedEventArgs) Handles Del_Btn.Click
         If Passwords_LV.SelectedItems.Count <> 0 Then
-            Dim num As String = ""
-            If Passwords_LV.SelectedItems.Count > 1 Then num = "s"
-            If MsgBox("Are you sure you what to delete the selected item" & num & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+            Dim PluralSuffix As String = ""
+            If Passwords_LV.SelectedItems.Count > 1 Then PluralSuffix = "s"
+            If MsgBox("Are you sure you what to delete the selected item" & PluralSuffix & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                 ' The loop never touches ItemList, so SelectedItems stays stable while entries
                 ' are deleted. The view only changes when the GetNamesAsyncResult handler
                 ' swaps the source.
@@ -648,7 +648,7 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
     End Sub
 
     Public Sub Version()
-        MsgBox("Password Protector 2.1.0.0, AlveRix 2013", MsgBoxStyle.Information)
+        MsgBox("Password Protector " & Ver & ", AlveRix 2013", MsgBoxStyle.Information)
     End Sub
 
     Private Sub Exit_MI_Click(sender As Object, e As EventArgs) Handles Exit_MI.Click
@@ -669,7 +669,7 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
         openGrid_first_animation.Duration = animationDuration
         openGrid_second_animation.Duration = animationDuration
 
-        'Sitting here put the both animations in against the open storyboard and target the right elements
+        'Put both animations in the open storyboard and target the right elements
         Open_Storyboard = New Storyboard()
         Open_Storyboard.Children.Add(openGrid_first_animation)
         Open_Storyboard.Children.Add(openGrid_second_animation)
@@ -692,7 +692,7 @@ Partial Public Class MainWindow : Inherits MahApps.Metro.Controls.MetroWindow
         closeGrid_first_animation.Duration = animationDuration
         closeGrid_second_animation.Duration = animationDuration
 
-        'Sitting here put the both animations in against the close storyboard and target the right elements
+        'Put both animations in the close storyboard and target the right elements
         Close_Storyboard = New Storyboard()
         Close_Storyboard.Children.Add(closeGrid_first_animation)
         Close_Storyboard.Children.Add(closeGrid_second_animation)

@@ -18,13 +18,13 @@ Public Class RecoverPass_Win
 #Region "Buttons and Controls"
 
     Private Sub ChooseKeyFile_Btn_Click(sender As Object, e As RoutedEventArgs) Handles ChooseKeyFile_Btn.Click
-        Dim Buffer As New OpenFileDialog
-        Buffer.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.MyDocuments
-        Buffer.Filter = "Key Files|*.keyfile"
-        If Buffer.ShowDialog Then
-            KeyFileLoc_TB.Text = Buffer.FileName
+        Dim Open_Dialog As New OpenFileDialog
+        Open_Dialog.InitialDirectory = My.Computer.FileSystem.SpecialDirectories.MyDocuments
+        Open_Dialog.Filter = "Key Files|*.keyfile"
+        If Open_Dialog.ShowDialog Then
+            KeyFileLoc_TB.Text = Open_Dialog.FileName
         End If
-        Buffer.FileName = ""
+        Open_Dialog.FileName = ""
     End Sub
 
     Public Sub KeyFile_TB_TextChanged()
