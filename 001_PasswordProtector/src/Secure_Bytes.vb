@@ -49,13 +49,13 @@ Public Class Secure_Bytes
         End Get
     End Property
 
-    Public Sub ApendByte(ByVal Value As Byte)
+    Public Sub AppendByte(ByVal Value As Byte)
         If Str.IsReadOnly Then Exit Sub
         Dim Buff As String = HexConverter({Value})
         ' Hex output of one byte is always two characters, so both indexes exist.
         Str.AppendChar(Buff(0))
         Str.AppendChar(Buff(1))
-    End Sub 'Apends byte to SecureString
+    End Sub 'Appends byte to SecureString
 
     Public Sub SetBytes(ByVal Data As Byte())
         ' A read-only store is replaced rather than cleared, so SetBytes still works after

@@ -17,12 +17,12 @@ Public Class Secure_String
         End Get
     End Property
 
-    Public Sub ApendByte(ByVal Value As Char)
+    Public Sub AppendChar(ByVal Value As Char)
         ' Once read-only, appends are silently ignored, unlike SetString and Clear, which replace
         ' the store.
         If Str.IsReadOnly Then Exit Sub
         Str.AppendChar(Value)
-    End Sub 'Apends byte to SecureString
+    End Sub 'Appends char to SecureString
 
     Public Sub SetString(ByVal Value As String)
         ' A read-only SecureString throws on Clear and AppendChar, so it is swapped for a fresh

@@ -238,18 +238,18 @@ Public Class PasswordManagerTests
     Public Sub SecureBytesAndString_RoundTrip()
         Dim Bytes As New Secure_Bytes
         Bytes.SetBytes({0, 5, 171, 255})
-        Bytes.ApendByte(16)
+        Bytes.AppendByte(16)
         Assert.Equal(New Byte() {0, 5, 171, 255, 16}, Bytes.GetBytes)
         Assert.Equal(5, Bytes.Length)
         Bytes.MakeReadOnly()
-        Bytes.ApendByte(1)
+        Bytes.AppendByte(1)
         Assert.Equal(5, Bytes.Length)
         Bytes.SetBytes({7})
         Assert.Equal(New Byte() {7}, Bytes.GetBytes)
 
         Dim Str As New Secure_String
         Str.SetString("pässwörd")
-        Str.ApendByte("!"c)
+        Str.AppendChar("!"c)
         Assert.Equal("pässwörd!", Str.GetString.ToString)
         Str.MakeReadOnly()
         Str.Clear()
