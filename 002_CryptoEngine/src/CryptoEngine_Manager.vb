@@ -103,11 +103,10 @@ Public Class CryptoEngine_Manager
     ''' EncryptAsyncFinish is raised for both encryption and decryption.
     ''' </summary>
     Private Sub Crypt_BW_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles Crypt_BW.RunWorkerCompleted
-        Dim data() As Byte = e.Result
         If Aborted Then
             RaiseEvent OperationAborted()
         Else
-            RaiseEvent EncryptAsyncFinish(data)
+            RaiseEvent EncryptAsyncFinish(e.Result)
         End If
         ' Cleared so the next run does not report a stale abort.
         Aborted = False
