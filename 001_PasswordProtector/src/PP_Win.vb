@@ -533,12 +533,12 @@ Partial Public Class PP_Win
 
         If (Passwords_LV.SelectedItems.Count <> 0) Then
 
-            Dim Item As String = ""
+            Dim PluralSuffix As String = ""
 
             ' This turns "item" into "items" in the prompt when more than one row is selected.
-            If (Passwords_LV.SelectedItems.Count > 1) Then Item = "s"
+            If (Passwords_LV.SelectedItems.Count > 1) Then PluralSuffix = "s"
 
-            If (MsgBox("Are you sure you what to delete the selected item" & Item & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes) Then
+            If (MsgBox("Are you sure you what to delete the selected item" & PluralSuffix & "?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes) Then
 
                 Dim LVItem As ListViewItem
                 Dim PwdItem As PasswordItem
